@@ -1,0 +1,290 @@
+Imports GTA
+Imports GTA.Native
+Imports System.Windows.Forms
+
+Public Class TrainScript
+    Inherits GTA.Script
+    ''' <summary>
+    ''' NotCreated means no train is held. Inside and Outside both mean a train exists, with the
+    ''' player attached or detached.
+    ''' </summary>
+    Private Enum eState As Integer
+        NotCreated = 0
+        Inside = 1
+        Outside = 2
+    End Enum
+    ''' <summary>
+    ''' state2 is not reset when the player detaches, so the view cycle resumes where it left off.
+    ''' </summary>
+    Private Enum eState2 As Integer
+        Left = 0
+        Up = 1
+        Right = 2
+    End Enum
+    Dim door1, door2 As Single
+    Dim door1_2, door2_2 As Single
+    Dim spd1, spd2 As Single
+    Dim modpoin, carpoin2, carpoin3 As Pointer
+    Dim Train, carriage2, carriage3 As Vehicle
+    Dim Offset, Offset2, Offset3 As Vector3
+    Dim state As eState
+    Dim state2 As eState2
+    ''' <summary>
+    ''' k is the flag that ends the line selection loop. dir is the direction value passed when the
+    ''' train is created.
+    ''' </summary>
+    Dim k, dir As Integer
+    Dim posx, posy, posz As Double
+    Private Sub TS_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
+        Select Case e.Key
+            Case Keys.MButton
+                Select Case state
+                    Case eState.NotCreated
+                        Game.DisplayText("Press F5, F6, F7, F8 to select line or press F9 to cancel.", 4000)
+                        ' Polls every frame until one of F5 to F9 sets k to 1. k must be back at 0
+                        ' before the prompt can run again, which happens on cancel and on F9
+                        ' release.
+                        Do While k <> 1
+                            If (isKeyPressed(Keys.F5)) Then
+                                posx = 1016.1
+                                posy = -568.29
+                                posz = 30.79
+                                dir = 0
+                                Game.DisplayText("Hove beach - Algonquin selected", 4000)
+                                k = 1
+                            ElseIf (isKeyPressed(Keys.F6)) Then
+                                posx = 1063.18
+                                posy = -568.15
+                                posz = 23.61
+                                dir = 0
+                                Game.DisplayText("Hove beach - Francis International selected", 4000)
+                                k = 1
+                            ElseIf (isKeyPressed(Keys.F7)) Then
+                                posx = 737.46
+                                posy = 1483.57
+                                posz = 26.96
+                                dir = 1
+                                Game.DisplayText("Bohan - 1 selected", 4000)
+                                k = 1
+                            ElseIf (isKeyPressed(Keys.F8)) Then
+                                posx = 701.19
+                                posy = 1493.13
+                                posz = 26.96
+                                dir = 1
+                                Game.DisplayText("Bohan - 2 selected", 4000)
+                                k = 1
+                            ElseIf (isKeyPressed(Keys.F9)) Then
+                                ' posx 0 marks a cancel. It is only checked after the model
+                                ' requests and the five second wait.
+                                posx = 0
+                                Game.DisplayText("Cancelled! Press MMB again to start", 4000)
+                                k = 1
+                            End If
+                            Wait(1)
+                        Loop
+                        Native.Function.Call("REQUEST_MODEL", 800869680)
+                        Native.Function.Call("REQUEST_MODEL", 2340978762)
+                        Wait(5000)
+                        If posx = 0 Then
+                            k = 0
+                            Exit Sub
+                        End If
+                        ' dir is 0 for the two Hove beach lines and 1 for the two Bohan lines.
+                        ' modpoin receives the created train.
+                        Native.Function.Call("CREATE_MISSION_TRAIN", 4, posx, posy, posz, dir, modpoin)
+                        Train = modpoin
+                        Game.DisplayText("TrainScript is exclusive for http://modsite.example", 4000)
+                        Wait(5000)
+                        ' If the train does not exist, state stays NotCreated and k stays 1. The
+                        ' next middle click then skips the prompt and reuses the last chosen line.
+                        If Exists(Train) = False Then Exit Sub
+                        ' Carriages 1 and 2 are kept so the door keys can drive all three cars
+                        ' together. Their existence is not checked here.
+                        Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 1, carpoin2)
+                        Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 2, carpoin3)
+                        carriage2 = carpoin2
+                        carriage3 = carpoin3
+                        Player.Character.AttachTo(Train, Offset)
+                        ' The player is hidden while attached to the train and shown again on
+                        ' detach or release.
+                        Player.Character.Visible = False
+                        state = eState.Inside
+                    Case eState.Outside
+                        If Exists(Train) = False Then Exit Sub
+                        Player.Character.AttachTo(Train, Offset)
+                        Player.Character.Visible = False
+                        state = eState.Inside
+                    Case eState.Inside
+                        Player.Character.Detach()
+                        Player.Character.Visible = True
+                        state = eState.Outside
+                End Select
+            Case Keys.W
+                If state = eState.Inside Then trains2()
+            Case Keys.S
+                If state = eState.Inside Then trains3()
+            Case Keys.V
+                ' V cycles Left, Up, Right and back through Offset2, Offset3 and Offset. Each case
+                ' checks state first, so the view only advances while inside.
+                Select Case state2
+                    Case eState2.Left
+                        If state <> eState.Inside Then Exit Sub
+                        Player.Character.AttachTo(Train, Offset2)
+                        state2 = eState2.Up
+                    Case eState2.Up
+                        If state <> eState.Inside Then Exit Sub
+                        Player.Character.AttachTo(Train, Offset3)
+                        state2 = eState2.Right
+                    Case eState2.Right
+                        If state <> eState.Inside Then Exit Sub
+                        Player.Character.AttachTo(Train, Offset)
+                        state2 = eState2.Left
+                End Select
+            Case Keys.NumPad7
+                If state = eState.Inside Then
+                    ' Blocks this handler until the front door reports fully open. The rear door
+                    ' gets the same 0.05 step each frame, and all three cars copy the lead car's
+                    ' angles.
+                    Do While Train.Door(VehicleDoor.RightFront).isFullyOpen = False
+                        'Get current door value
+                        door1 = Train.Door(VehicleDoor.RightFront).Angle
+                        'Get adding value
+                        door1_2 = door1 + 0.05F
+                        'same for another door
+                        door2 = Train.Door(VehicleDoor.RightRear).Angle
+                        door2_2 = door2 + 0.05F
+                        Train.Door(VehicleDoor.RightFront).Angle = door1_2
+                        Train.Door(VehicleDoor.RightRear).Angle = door2_2
+                        carriage2.Door(VehicleDoor.RightFront).Angle = door1_2
+                        carriage2.Door(VehicleDoor.RightRear).Angle = door2_2
+                        carriage3.Door(VehicleDoor.RightFront).Angle = door1_2
+                        carriage3.Door(VehicleDoor.RightRear).Angle = door2_2
+                        Wait(1)
+                    Loop
+                End If
+            Case Keys.NumPad9
+                If state = eState.Inside Then
+                    ' Runs until the lead car's front door no longer reports open. The other doors
+                    ' follow the same step.
+                    Do While Train.Door(VehicleDoor.RightFront).isOpen = True
+                        'Get current door value
+                        door1 = Train.Door(VehicleDoor.RightFront).Angle
+                        'Get adding value
+                        door1_2 = door1 - 0.05F
+                        'same for another door
+                        door2 = Train.Door(VehicleDoor.RightRear).Angle
+                        door2_2 = door2 - 0.05F
+                        Train.Door(VehicleDoor.RightFront).Angle = door1_2
+                        Train.Door(VehicleDoor.RightRear).Angle = door2_2
+                        carriage2.Door(VehicleDoor.RightFront).Angle = door1_2
+                        carriage2.Door(VehicleDoor.RightRear).Angle = door2_2
+                        carriage3.Door(VehicleDoor.RightFront).Angle = door1_2
+                        carriage3.Door(VehicleDoor.RightRear).Angle = door2_2
+                        Wait(1)
+                    Loop
+                End If
+            Case Keys.NumPad1
+                If state = eState.Inside Then
+                    Do While Train.Door(VehicleDoor.LeftFront).isFullyOpen = False
+                        'Get current door value
+                        door1 = Train.Door(VehicleDoor.LeftFront).Angle
+                        'Get adding value
+                        door1_2 = door1 + 0.05F
+                        'same for another door
+                        door2 = Train.Door(VehicleDoor.LeftRear).Angle
+                        door2_2 = door2 + 0.05F
+                        Train.Door(VehicleDoor.LeftFront).Angle = door1_2
+                        Train.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        carriage2.Door(VehicleDoor.LeftFront).Angle = door1_2
+                        carriage2.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        carriage3.Door(VehicleDoor.LeftFront).Angle = door1_2
+                        carriage3.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        Wait(1)
+                    Loop
+                End If
+            Case Keys.NumPad3
+                If state = eState.Inside Then
+                    Do While Train.Door(VehicleDoor.LeftFront).isOpen
+                        'Get current door value
+                        door1 = Train.Door(VehicleDoor.LeftFront).Angle
+                        'Get adding value
+                        door1_2 = door1 - 0.05F
+                        'same for another door
+                        door2 = Train.Door(VehicleDoor.LeftRear).Angle
+                        door2_2 = door2 - 0.05F
+                        Train.Door(VehicleDoor.LeftFront).Angle = door1_2
+                        Train.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        carriage2.Door(VehicleDoor.LeftFront).Angle = door1_2
+                        carriage2.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        carriage3.Door(VehicleDoor.LeftFront).Angle = door1_2
+                        carriage3.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        Wait(1)
+                    Loop
+                End If
+            Case Keys.F9
+                'Cancel
+                If state = eState.Inside Or state = eState.Outside Then
+                    Player.Character.Detach()
+                    Player.Character.Visible = True
+                    state = eState.NotCreated
+                    ' After release the game may remove the train. Resetting k lets the next
+                    ' middle click show the line prompt again.
+                    Native.Function.Call("MARK_MISSION_TRAIN_AS_NO_LONGER_NEEDED", Train)
+                    Game.DisplayText("Now you can create new train!")
+                    k = 0
+                End If
+            Case Keys.F12
+                If state = eState.Inside Or state = eState.Outside Then
+                    spd1 = Train.Speed
+                    Game.DisplayText("Train speed is" & spd1, 4000)
+                End If
+        End Select
+    End Sub
+    ''' <summary>
+    ''' Holding W raises speed by 0.45 per frame above 5 and by 0.25 at or below 5, for example 10
+    ''' becomes 10.45. At 35 or more the speed is left alone.
+    ''' </summary>
+    Private Sub trains2()
+        If state = eState.Inside Then
+            If (isKeyPressed(Keys.W)) Then
+                Do While (isKeyPressed(Keys.W))
+                    spd1 = Train.Speed
+                    If (spd1 < 35.0F) Then
+                        ' The current speed is applied first, then the raised speed in the same
+                        ' frame.
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd1)
+                        If spd1 > 5.0F Then
+                            spd2 = spd1 + 0.45F
+                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                        Else
+                            spd2 = spd1 + 0.25F
+                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                        End If
+                    End If
+                    Wait(1)
+                Loop
+            End If
+        End If
+    End Sub
+    ''' <summary>
+    ''' Holding S lowers speed by 0.5 per frame above 5 and by 0.2 at or below 5. There is no lower
+    ''' limit, so 0 becomes -0.2 on the next frame.
+    ''' </summary>
+    Private Sub trains3()
+        If state = eState.Inside Then
+            If (isKeyPressed(Keys.S)) Then
+                Do While (isKeyPressed(Keys.S))
+                    spd1 = Train.Speed
+                    If spd1 > 5.0F Then
+                        spd2 = spd1 - 0.5F
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                    Else
+                        spd2 = spd1 - 0.2F
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                    End If
+                    Wait(1)
+                Loop
+            End If
+        End If
+    End Sub
+End Class
