@@ -24,7 +24,7 @@ Public Class TrainScript
     Dim door1, door2 As Single
     Dim door1_2, door2_2 As Single
     Dim spd1, spd2 As Single
-    Dim modpoin, carpoin2, carpoin3 As Pointer
+    Dim modpoin, carpoin2, carpoin3 As New Pointer
     Dim Train, carriage2, carriage3 As Vehicle
     Dim Offset, Offset2, Offset3 As Vector3
     Dim state As eState
@@ -35,6 +35,12 @@ Public Class TrainScript
     ''' </summary>
     Dim k, dir As Integer
     Dim posx, posy, posz As Double
+    Public Sub New()
+        ' The three views of the V cycle: Left, Up above the roof, and Right.
+        Offset = New Vector3(-1.2F, 0.0F, 1.0F)
+        Offset2 = New Vector3(0.0F, 0.0F, 3.0F)
+        Offset3 = New Vector3(1.2F, 0.0F, 1.0F)
+    End Sub
     Private Sub TS_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
         Select Case e.Key
             Case Keys.MButton
