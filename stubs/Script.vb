@@ -34,7 +34,7 @@ Namespace GTA
                 Do While Events.Count > 0
                     Try
                         RaiseEvent KeyDown(Me, Events.Dequeue())
-                    Catch ex As Exception
+                    Catch ex As Exception When Not TypeOf ex Is ThreadAbortException
                         world.Log.WriteLine("script error: " & ex.Message)
                     End Try
                 Loop
