@@ -37,6 +37,12 @@ Public Class TrainScriptTests
         End Get
     End Property
 
+    Private Sub AssertOnBoardAtLeftView()
+        Assert.Same(host.Vehicles(0), player.AttachedTo)
+        Assert.Equal(New Vector3(-1.2F, 0, 1), player.Offset)
+        Assert.False(player.Visible)
+    End Sub
+
     <Theory>
     <InlineData(Keys.F5, 1016.1F, -568.29F, 30.79F, 0, "Hove beach - Algonquin selected")>
     <InlineData(Keys.F6, 1063.18F, -568.15F, 23.61F, 0, "Hove beach - Francis International selected")>
@@ -49,9 +55,7 @@ Public Class TrainScriptTests
         Assert.Equal(3, host.Vehicles.Count)
         Assert.Equal(New Vector3(x, y, z), host.Vehicles(0).Position)
         Assert.Equal(direction, host.Vehicles(0).Direction)
-        Assert.Same(host.Vehicles(0), player.AttachedTo)
-        Assert.Equal(New Vector3(-1.2F, 0, 1), player.Offset)
-        Assert.False(player.Visible)
+        AssertOnBoardAtLeftView()
     End Sub
 
     <Fact>
@@ -72,9 +76,7 @@ Public Class TrainScriptTests
         Assert.Null(player.AttachedTo)
         Assert.True(player.Visible)
         Press(Keys.MButton)
-        Assert.Same(host.Vehicles(0), player.AttachedTo)
-        Assert.Equal(New Vector3(-1.2F, 0, 1), player.Offset)
-        Assert.False(player.Visible)
+        AssertOnBoardAtLeftView()
     End Sub
 
     <Fact>
