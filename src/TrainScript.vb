@@ -14,9 +14,9 @@ Public Class TrainScript
         Outside = 2
     End Enum
     ''' <summary>
-    ''' state2 is not reset when the player detaches, so the view cycle resumes where it left off.
+    ''' view is not reset when the player detaches, so the view cycle resumes where it left off.
     ''' </summary>
-    Private Enum eState2 As Integer
+    Private Enum eView As Integer
         Left = 0
         Up = 1
         Right = 2
@@ -26,9 +26,9 @@ Public Class TrainScript
     Dim spd1, spd2 As Single
     Dim modpoin, carpoin2, carpoin3 As New Pointer
     Dim Train, carriage2, carriage3 As Vehicle
-    Dim Offset, Offset2, Offset3 As Vector3
+    Dim LeftOffset, UpOffset, RightOffset As Vector3
     Dim state As eState
-    Dim state2 As eState2
+    Dim view As eView
     ''' <summary>
     ''' k is the flag that ends the line selection loop. dir is the direction value passed when the
     ''' train is created.
@@ -37,9 +37,9 @@ Public Class TrainScript
     Dim posx, posy, posz As Double
     Public Sub New()
         ' The three views of the V cycle: Left, Up above the roof, and Right.
-        Offset = New Vector3(-1.2F, 0.0F, 1.0F)
-        Offset2 = New Vector3(0.0F, 0.0F, 3.0F)
-        Offset3 = New Vector3(1.2F, 0.0F, 1.0F)
+        LeftOffset = New Vector3(-1.2F, 0.0F, 1.0F)
+        UpOffset = New Vector3(0.0F, 0.0F, 3.0F)
+        RightOffset = New Vector3(1.2F, 0.0F, 1.0F)
     End Sub
     Private Sub TS_KeyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
         Select Case e.Key
@@ -110,14 +110,14 @@ Public Class TrainScript
                         Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 2, carpoin3)
                         carriage2 = carpoin2
                         carriage3 = carpoin3
-                        Player.Character.AttachTo(Train, Offset)
+                        Player.Character.AttachTo(Train, LeftOffset)
                         ' The player is hidden while attached to the train and shown again on
                         ' detach or release.
                         Player.Character.Visible = False
                         state = eState.Inside
                     Case eState.Outside
                         If Exists(Train) = False Then Exit Sub
-                        Player.Character.AttachTo(Train, Offset)
+                        Player.Character.AttachTo(Train, LeftOffset)
                         Player.Character.Visible = False
                         state = eState.Inside
                     Case eState.Inside
@@ -130,21 +130,21 @@ Public Class TrainScript
             Case Keys.S
                 If state = eState.Inside Then trains3()
             Case Keys.V
-                ' V cycles Left, Up, Right and back through Offset2, Offset3 and Offset. Each case
-                ' checks state first, so the view only advances while inside.
-                Select Case state2
-                    Case eState2.Left
+                ' V cycles Left, Up, Right and back through UpOffset, RightOffset and LeftOffset.
+                ' Each case checks state first, so the view only advances while inside.
+                Select Case view
+                    Case eView.Left
                         If state <> eState.Inside Then Exit Sub
-                        Player.Character.AttachTo(Train, Offset2)
-                        state2 = eState2.Up
-                    Case eState2.Up
+                        Player.Character.AttachTo(Train, UpOffset)
+                        view = eView.Up
+                    Case eView.Up
                         If state <> eState.Inside Then Exit Sub
-                        Player.Character.AttachTo(Train, Offset3)
-                        state2 = eState2.Right
-                    Case eState2.Right
+                        Player.Character.AttachTo(Train, RightOffset)
+                        view = eView.Right
+                    Case eView.Right
                         If state <> eState.Inside Then Exit Sub
-                        Player.Character.AttachTo(Train, Offset)
-                        state2 = eState2.Left
+                        Player.Character.AttachTo(Train, LeftOffset)
+                        view = eView.Left
                 End Select
             Case Keys.NumPad7
                 If state = eState.Inside Then
