@@ -24,7 +24,7 @@ Public Class TrainScript
     Dim door1, door2 As Single
     Dim door1_2, door2_2 As Single
     Dim spd1, spd2 As Single
-    Dim modpoin, carpoin2, carpoin3 As New Pointer
+    Dim trainPointer, carriage2Pointer, carriage3Pointer As New Pointer
     Dim Train, carriage2, carriage3 As Vehicle
     Dim LeftOffset, UpOffset, RightOffset As Vector3
     Dim state As eState
@@ -96,9 +96,9 @@ Public Class TrainScript
                             Exit Sub
                         End If
                         ' dir is 0 for the two Hove beach lines and 1 for the two Bohan lines.
-                        ' modpoin receives the created train.
-                        Native.Function.Call("CREATE_MISSION_TRAIN", 4, posx, posy, posz, dir, modpoin)
-                        Train = modpoin
+                        ' trainPointer receives the created train.
+                        Native.Function.Call("CREATE_MISSION_TRAIN", 4, posx, posy, posz, dir, trainPointer)
+                        Train = trainPointer
                         Game.DisplayText("TrainScript is exclusive for http://modsite.example", 4000)
                         Wait(5000)
                         ' If the train does not exist, state stays NotCreated and k stays 1. The
@@ -106,10 +106,10 @@ Public Class TrainScript
                         If Exists(Train) = False Then Exit Sub
                         ' Carriages 1 and 2 are kept so the door keys can drive all three cars
                         ' together. Their existence is not checked here.
-                        Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 1, carpoin2)
-                        Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 2, carpoin3)
-                        carriage2 = carpoin2
-                        carriage3 = carpoin3
+                        Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 1, carriage2Pointer)
+                        Native.Function.Call("GET_TRAIN_CARRIAGE", Train, 2, carriage3Pointer)
+                        carriage2 = carriage2Pointer
+                        carriage3 = carriage3Pointer
                         Player.Character.AttachTo(Train, LeftOffset)
                         ' The player is hidden while attached to the train and shown again on
                         ' detach or release.
