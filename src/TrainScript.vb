@@ -126,9 +126,9 @@ Public Class TrainScript
                         state = eState.Outside
                 End Select
             Case Keys.W
-                If state = eState.Inside Then trains2()
+                If state = eState.Inside Then SpeedUp()
             Case Keys.S
-                If state = eState.Inside Then trains3()
+                If state = eState.Inside Then SlowDown()
             Case Keys.V
                 ' V cycles Left, Up, Right and back through UpOffset, RightOffset and LeftOffset.
                 ' Each case checks state first, so the view only advances while inside.
@@ -250,7 +250,7 @@ Public Class TrainScript
     ''' Holding W raises speed by 0.45 per frame above 5 and by 0.25 at or below 5, for example 10
     ''' becomes 10.45. At 35 or more the speed is left alone.
     ''' </summary>
-    Private Sub trains2()
+    Private Sub SpeedUp()
         If state = eState.Inside Then
             If (isKeyPressed(Keys.W)) Then
                 Do While (isKeyPressed(Keys.W))
@@ -276,7 +276,7 @@ Public Class TrainScript
     ''' Holding S lowers speed by 0.5 per frame above 5 and by 0.2 at or below 5. There is no lower
     ''' limit, so 0 becomes -0.2 on the next frame.
     ''' </summary>
-    Private Sub trains3()
+    Private Sub SlowDown()
         If state = eState.Inside Then
             If (isKeyPressed(Keys.S)) Then
                 Do While (isKeyPressed(Keys.S))
