@@ -30,10 +30,10 @@ Public Class TrainScript
     Dim state As eState
     Dim view As eView
     ''' <summary>
-    ''' k is the flag that ends the line selection loop. dir is the direction value passed when the
-    ''' train is created.
+    ''' selectionDone is the flag that ends the line selection loop. dir is the direction value
+    ''' passed when the train is created.
     ''' </summary>
-    Dim k, dir As Integer
+    Dim selectionDone, dir As Integer
     Dim posx, posy, posz As Double
     Public Sub New()
         ' The three views of the V cycle: Left, Up above the roof, and Right.
@@ -47,44 +47,44 @@ Public Class TrainScript
                 Select Case state
                     Case eState.NotCreated
                         Game.DisplayText("Press F5, F6, F7, F8 to select line or press F9 to cancel.", 4000)
-                        ' Polls every frame until one of F5 to F9 sets k to 1. k must be back at 0
-                        ' before the prompt can run again, which happens on cancel and on F9
-                        ' release.
-                        Do While k <> 1
+                        ' Polls every frame until one of F5 to F9 sets selectionDone to 1.
+                        ' selectionDone must be back at 0 before the prompt can run again, which
+                        ' happens on cancel and on F9 release.
+                        Do While selectionDone <> 1
                             If (isKeyPressed(Keys.F5)) Then
                                 posx = 1016.1
                                 posy = -568.29
                                 posz = 30.79
                                 dir = 0
                                 Game.DisplayText("Hove beach - Algonquin selected", 4000)
-                                k = 1
+                                selectionDone = 1
                             ElseIf (isKeyPressed(Keys.F6)) Then
                                 posx = 1063.18
                                 posy = -568.15
                                 posz = 23.61
                                 dir = 0
                                 Game.DisplayText("Hove beach - Francis International selected", 4000)
-                                k = 1
+                                selectionDone = 1
                             ElseIf (isKeyPressed(Keys.F7)) Then
                                 posx = 737.46
                                 posy = 1483.57
                                 posz = 26.96
                                 dir = 1
                                 Game.DisplayText("Bohan - 1 selected", 4000)
-                                k = 1
+                                selectionDone = 1
                             ElseIf (isKeyPressed(Keys.F8)) Then
                                 posx = 701.19
                                 posy = 1493.13
                                 posz = 26.96
                                 dir = 1
                                 Game.DisplayText("Bohan - 2 selected", 4000)
-                                k = 1
+                                selectionDone = 1
                             ElseIf (isKeyPressed(Keys.F9)) Then
                                 ' posx 0 marks a cancel. It is only checked after the model
                                 ' requests and the five second wait.
                                 posx = 0
                                 Game.DisplayText("Cancelled! Press MMB again to start", 4000)
-                                k = 1
+                                selectionDone = 1
                             End If
                             Wait(1)
                         Loop
@@ -92,7 +92,7 @@ Public Class TrainScript
                         Native.Function.Call("REQUEST_MODEL", 2340978762)
                         Wait(5000)
                         If posx = 0 Then
-                            k = 0
+                            selectionDone = 0
                             Exit Sub
                         End If
                         ' dir is 0 for the two Hove beach lines and 1 for the two Bohan lines.
@@ -101,8 +101,9 @@ Public Class TrainScript
                         Train = trainPointer
                         Game.DisplayText("TrainScript is exclusive for http://modsite.example", 4000)
                         Wait(5000)
-                        ' If the train does not exist, state stays NotCreated and k stays 1. The
-                        ' next middle click then skips the prompt and reuses the last chosen line.
+                        ' If the train does not exist, state stays NotCreated and selectionDone
+                        ' stays 1. The next middle click then skips the prompt and reuses the last
+                        ' chosen line.
                         If Exists(Train) = False Then Exit Sub
                         ' Carriages 1 and 2 are kept so the door keys can drive all three cars
                         ' together. Their existence is not checked here.
@@ -233,11 +234,11 @@ Public Class TrainScript
                     Player.Character.Detach()
                     Player.Character.Visible = True
                     state = eState.NotCreated
-                    ' After release the game may remove the train. Resetting k lets the next
+                    ' After release the game may remove the train. Resetting selectionDone lets the next
                     ' middle click show the line prompt again.
                     Native.Function.Call("MARK_MISSION_TRAIN_AS_NO_LONGER_NEEDED", Train)
                     Game.DisplayText("Now you can create new train!")
-                    k = 0
+                    selectionDone = 0
                 End If
             Case Keys.F12
                 If state = eState.Inside Or state = eState.Outside Then
