@@ -23,7 +23,7 @@ Public Class TrainScript
     End Enum
     Dim door1, door2 As Single
     Dim door1_2, door2_2 As Single
-    Dim spd1, spd2 As Single
+    Dim spd1 As Single
     Dim trainPointer, carriage2Pointer, carriage3Pointer As New Pointer
     Dim Train, carriage2, carriage3 As Vehicle
     Dim LeftOffset, UpOffset, RightOffset As Vector3
@@ -242,8 +242,7 @@ Public Class TrainScript
                 End If
             Case Keys.F12
                 If state = eState.Inside Or state = eState.Outside Then
-                    spd1 = Train.Speed
-                    Game.DisplayText("Train speed is" & spd1, 4000)
+                    Game.DisplayText("Train speed is" & Train.Speed, 4000)
                 End If
         End Select
     End Sub
@@ -261,11 +260,9 @@ Public Class TrainScript
                         ' frame.
                         Native.Function.Call("SET_TRAIN_SPEED", Train, spd1)
                         If spd1 > 5.0F Then
-                            spd2 = spd1 + 0.45F
-                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 + 0.45F)
                         Else
-                            spd2 = spd1 + 0.25F
-                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 + 0.25F)
                         End If
                     End If
                     Wait(1)
@@ -283,11 +280,9 @@ Public Class TrainScript
                 Do While (isKeyPressed(Keys.S))
                     spd1 = Train.Speed
                     If spd1 > 5.0F Then
-                        spd2 = spd1 - 0.5F
-                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 - 0.5F)
                     Else
-                        spd2 = spd1 - 0.2F
-                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd2)
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 - 0.2F)
                     End If
                     Wait(1)
                 Loop
