@@ -21,9 +21,9 @@ Public Class TrainScript
         Up = 1
         Right = 2
     End Enum
-    Dim door1, door2 As Single
-    Dim door1_2, door2_2 As Single
-    Dim spd1 As Single
+    Dim frontAngle, rearAngle As Single
+    Dim newFrontAngle, newRearAngle As Single
+    Dim speed As Single
     Dim trainPointer, carriage2Pointer, carriage3Pointer As New Pointer
     Dim Train, carriage2, carriage3 As Vehicle
     Dim LeftOffset, UpOffset, RightOffset As Vector3
@@ -154,18 +154,18 @@ Public Class TrainScript
                     ' angles.
                     Do While Train.Door(VehicleDoor.RightFront).isFullyOpen = False
                         'Get current door value
-                        door1 = Train.Door(VehicleDoor.RightFront).Angle
+                        frontAngle = Train.Door(VehicleDoor.RightFront).Angle
                         'Get adding value
-                        door1_2 = door1 + 0.05F
+                        newFrontAngle = frontAngle + 0.05F
                         'same for another door
-                        door2 = Train.Door(VehicleDoor.RightRear).Angle
-                        door2_2 = door2 + 0.05F
-                        Train.Door(VehicleDoor.RightFront).Angle = door1_2
-                        Train.Door(VehicleDoor.RightRear).Angle = door2_2
-                        carriage2.Door(VehicleDoor.RightFront).Angle = door1_2
-                        carriage2.Door(VehicleDoor.RightRear).Angle = door2_2
-                        carriage3.Door(VehicleDoor.RightFront).Angle = door1_2
-                        carriage3.Door(VehicleDoor.RightRear).Angle = door2_2
+                        rearAngle = Train.Door(VehicleDoor.RightRear).Angle
+                        newRearAngle = rearAngle + 0.05F
+                        Train.Door(VehicleDoor.RightFront).Angle = newFrontAngle
+                        Train.Door(VehicleDoor.RightRear).Angle = newRearAngle
+                        carriage2.Door(VehicleDoor.RightFront).Angle = newFrontAngle
+                        carriage2.Door(VehicleDoor.RightRear).Angle = newRearAngle
+                        carriage3.Door(VehicleDoor.RightFront).Angle = newFrontAngle
+                        carriage3.Door(VehicleDoor.RightRear).Angle = newRearAngle
                         Wait(1)
                     Loop
                 End If
@@ -175,18 +175,18 @@ Public Class TrainScript
                     ' follow the same step.
                     Do While Train.Door(VehicleDoor.RightFront).isOpen = True
                         'Get current door value
-                        door1 = Train.Door(VehicleDoor.RightFront).Angle
+                        frontAngle = Train.Door(VehicleDoor.RightFront).Angle
                         'Get adding value
-                        door1_2 = door1 - 0.05F
+                        newFrontAngle = frontAngle - 0.05F
                         'same for another door
-                        door2 = Train.Door(VehicleDoor.RightRear).Angle
-                        door2_2 = door2 - 0.05F
-                        Train.Door(VehicleDoor.RightFront).Angle = door1_2
-                        Train.Door(VehicleDoor.RightRear).Angle = door2_2
-                        carriage2.Door(VehicleDoor.RightFront).Angle = door1_2
-                        carriage2.Door(VehicleDoor.RightRear).Angle = door2_2
-                        carriage3.Door(VehicleDoor.RightFront).Angle = door1_2
-                        carriage3.Door(VehicleDoor.RightRear).Angle = door2_2
+                        rearAngle = Train.Door(VehicleDoor.RightRear).Angle
+                        newRearAngle = rearAngle - 0.05F
+                        Train.Door(VehicleDoor.RightFront).Angle = newFrontAngle
+                        Train.Door(VehicleDoor.RightRear).Angle = newRearAngle
+                        carriage2.Door(VehicleDoor.RightFront).Angle = newFrontAngle
+                        carriage2.Door(VehicleDoor.RightRear).Angle = newRearAngle
+                        carriage3.Door(VehicleDoor.RightFront).Angle = newFrontAngle
+                        carriage3.Door(VehicleDoor.RightRear).Angle = newRearAngle
                         Wait(1)
                     Loop
                 End If
@@ -194,18 +194,18 @@ Public Class TrainScript
                 If state = eState.Inside Then
                     Do While Train.Door(VehicleDoor.LeftFront).isFullyOpen = False
                         'Get current door value
-                        door1 = Train.Door(VehicleDoor.LeftFront).Angle
+                        frontAngle = Train.Door(VehicleDoor.LeftFront).Angle
                         'Get adding value
-                        door1_2 = door1 + 0.05F
+                        newFrontAngle = frontAngle + 0.05F
                         'same for another door
-                        door2 = Train.Door(VehicleDoor.LeftRear).Angle
-                        door2_2 = door2 + 0.05F
-                        Train.Door(VehicleDoor.LeftFront).Angle = door1_2
-                        Train.Door(VehicleDoor.LeftRear).Angle = door2_2
-                        carriage2.Door(VehicleDoor.LeftFront).Angle = door1_2
-                        carriage2.Door(VehicleDoor.LeftRear).Angle = door2_2
-                        carriage3.Door(VehicleDoor.LeftFront).Angle = door1_2
-                        carriage3.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        rearAngle = Train.Door(VehicleDoor.LeftRear).Angle
+                        newRearAngle = rearAngle + 0.05F
+                        Train.Door(VehicleDoor.LeftFront).Angle = newFrontAngle
+                        Train.Door(VehicleDoor.LeftRear).Angle = newRearAngle
+                        carriage2.Door(VehicleDoor.LeftFront).Angle = newFrontAngle
+                        carriage2.Door(VehicleDoor.LeftRear).Angle = newRearAngle
+                        carriage3.Door(VehicleDoor.LeftFront).Angle = newFrontAngle
+                        carriage3.Door(VehicleDoor.LeftRear).Angle = newRearAngle
                         Wait(1)
                     Loop
                 End If
@@ -213,18 +213,18 @@ Public Class TrainScript
                 If state = eState.Inside Then
                     Do While Train.Door(VehicleDoor.LeftFront).isOpen
                         'Get current door value
-                        door1 = Train.Door(VehicleDoor.LeftFront).Angle
+                        frontAngle = Train.Door(VehicleDoor.LeftFront).Angle
                         'Get adding value
-                        door1_2 = door1 - 0.05F
+                        newFrontAngle = frontAngle - 0.05F
                         'same for another door
-                        door2 = Train.Door(VehicleDoor.LeftRear).Angle
-                        door2_2 = door2 - 0.05F
-                        Train.Door(VehicleDoor.LeftFront).Angle = door1_2
-                        Train.Door(VehicleDoor.LeftRear).Angle = door2_2
-                        carriage2.Door(VehicleDoor.LeftFront).Angle = door1_2
-                        carriage2.Door(VehicleDoor.LeftRear).Angle = door2_2
-                        carriage3.Door(VehicleDoor.LeftFront).Angle = door1_2
-                        carriage3.Door(VehicleDoor.LeftRear).Angle = door2_2
+                        rearAngle = Train.Door(VehicleDoor.LeftRear).Angle
+                        newRearAngle = rearAngle - 0.05F
+                        Train.Door(VehicleDoor.LeftFront).Angle = newFrontAngle
+                        Train.Door(VehicleDoor.LeftRear).Angle = newRearAngle
+                        carriage2.Door(VehicleDoor.LeftFront).Angle = newFrontAngle
+                        carriage2.Door(VehicleDoor.LeftRear).Angle = newRearAngle
+                        carriage3.Door(VehicleDoor.LeftFront).Angle = newFrontAngle
+                        carriage3.Door(VehicleDoor.LeftRear).Angle = newRearAngle
                         Wait(1)
                     Loop
                 End If
@@ -254,15 +254,15 @@ Public Class TrainScript
         If state = eState.Inside Then
             If (isKeyPressed(Keys.W)) Then
                 Do While (isKeyPressed(Keys.W))
-                    spd1 = Train.Speed
-                    If (spd1 < 35.0F) Then
+                    speed = Train.Speed
+                    If (speed < 35.0F) Then
                         ' The current speed is applied first, then the raised speed in the same
                         ' frame.
-                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd1)
-                        If spd1 > 5.0F Then
-                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 + 0.45F)
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, speed)
+                        If speed > 5.0F Then
+                            Native.Function.Call("SET_TRAIN_SPEED", Train, speed + 0.45F)
                         Else
-                            Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 + 0.25F)
+                            Native.Function.Call("SET_TRAIN_SPEED", Train, speed + 0.25F)
                         End If
                     End If
                     Wait(1)
@@ -278,11 +278,11 @@ Public Class TrainScript
         If state = eState.Inside Then
             If (isKeyPressed(Keys.S)) Then
                 Do While (isKeyPressed(Keys.S))
-                    spd1 = Train.Speed
-                    If spd1 > 5.0F Then
-                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 - 0.5F)
+                    speed = Train.Speed
+                    If speed > 5.0F Then
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, speed - 0.5F)
                     Else
-                        Native.Function.Call("SET_TRAIN_SPEED", Train, spd1 - 0.2F)
+                        Native.Function.Call("SET_TRAIN_SPEED", Train, speed - 0.2F)
                     End If
                     Wait(1)
                 Loop
